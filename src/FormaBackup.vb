@@ -22,6 +22,9 @@ Public Class FormaBackup
         strArguments = recBody.ToString()
 
         _SeljenjeDirektorij = Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\DRABERAURIRANJE"
+        If Not IO.Directory.Exists(_SeljenjeDirektorij) Then
+            IO.Directory.CreateDirectory(_SeljenjeDirektorij)
+        End If
 
         If strArguments.Length = 0 Then
             Radnja = 3
@@ -32,10 +35,6 @@ Public Class FormaBackup
             _PodatciDirektorij = Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & "\Drabera d.o.o.\DrabeRauriranje"
             IDFirme = -1
 
-
-            If Not IO.Directory.Exists(_SeljenjeDirektorij) Then
-                IO.Directory.CreateDirectory(_SeljenjeDirektorij)
-            End If
 
             If Not IO.Directory.Exists(_PodatciDirektorij) Then
                 Return
