@@ -420,6 +420,8 @@ Public Class FormaBackup
             Catch ex As Exception
                 If ex.Message.Contains("Baza.db") Then
                     JeTrebaReset = True
+                Else
+                    Throw
                 End If
             End Try
 
@@ -692,8 +694,6 @@ Public Class FormaBackup
         If Not IO.File.Exists(sourceFile) Then
             Throw New IO.FileNotFoundException()
         End If
-        ' kill destination zip if it exists
-        If IO.File.Exists(destinationFile) Then IO.File.Delete(destinationFile)
 
         Dim fileToDecompress As IO.FileStream = Nothing
         Dim decompressedFile As IO.FileStream = Nothing
@@ -747,6 +747,9 @@ Public Class FormaBackup
                 byteCount += bytesRead
             Loop
 
+            ' kill destination zip if it exists
+            If IO.File.Exists(destinationFile) Then IO.File.Delete(destinationFile)
+
             ' create a file for the binary output
             decompressedFile = New IO.FileStream( _
               destinationFile, IO.FileMode.Create)
@@ -755,6 +758,7 @@ Public Class FormaBackup
             decompressedFile.Write(decompressedBytes, 0, totalBytesRead)
             decompressedFile.Flush()
         Catch ex As Exception
+            Throw
         Finally
 
             ' all streams must be closed

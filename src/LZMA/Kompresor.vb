@@ -16,8 +16,9 @@ Namespace LZMA
                 Dim svojstva(4) As Byte, duljina(7) As Byte
                 ulaz.Read(svojstva, 0, 5)
                 ulaz.Read(duljina, 0, 8)
-                Using dekoder As New SharpCompress.Compressors.LZMA.LzmaStream(svojstva, ulaz, ulaz.Length - 13, BitConverter.ToInt64(duljina, 0)), izlaz As New IO.FileStream(strFileOut, IO.FileMode.Create)
+                Using dekoder As New SharpCompress.Compressors.LZMA.LzmaStream(svojstva, ulaz, ulaz.Length - 13, BitConverter.ToInt64(duljina, 0)), izlaz As New IO.MemoryStream()
                     dekoder.CopyTo(izlaz)
+                    IO.File.WriteAllBytes(strFileOut, izlaz.ToArray())
                 End Using
             End Using
         End Sub

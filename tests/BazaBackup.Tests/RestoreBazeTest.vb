@@ -16,4 +16,26 @@ Public Class RestoreBazeTest
             Assert.Contains("Fakturiranje.exe", log)
         Next
     End Sub
+
+    <Fact>
+    Public Sub Restore_iz_ostecenog_backupa_javlja_gresku_i_cuva_staru_bazu()
+        For Each nastavak As String In {".7z", ".zip"}
+            Dim mapa As String = NovaMapa("OstecenBackup" & nastavak)
+            Dim baza As String = Path.Combine(mapa, "Baza.db")
+            Dim backup As String = mapa & "/Backup" & nastavak
+            File.WriteAllBytes(baza, Podatci())
+            Assert.Equal(0, Pokreni("1*" & baza & "*" & backup & "*7", mapa).ExitCode)
+            ' A backup with a block of zeros in its middle, as from a bad sector.
+            Dim bajtovi As Byte() = File.ReadAllBytes(backup)
+            Array.Clear(bajtovi, bajtovi.Length \ 2, 512)
+            File.WriteAllBytes(backup, bajtovi)
+            File.WriteAllText(baza, "stara baza")
+
+            ' The program then waits on its error box: the test ends it.
+            Assert.NotEqual(0, Pokreni("0*" & backup & "*" & baza & "*7*0*" & Stubovi, mapa, 20000).ExitCode)
+
+            Assert.Equal("stara baza", File.ReadAllText(baza))
+            Assert.False(File.Exists(Path.Combine(mapa, "stubs.log")))
+        Next
+    End Sub
 End Class
