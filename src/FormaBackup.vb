@@ -318,6 +318,8 @@ Public Class FormaBackup
             Catch ex As Exception
                 If ex.Message.Contains(".db") Then
                     RestoreFileGreska(cjelDatotekeVrati(b), strdirOut & "/" & izafil.Name)
+                Else
+                    Throw
                 End If
             End Try
 
@@ -332,24 +334,27 @@ Public Class FormaBackup
 
         Dim Storer As IO.Compression.ZipStorer = IO.Compression.ZipStorer.Open(strFileIn, IO.FileAccess.Read)
 
-        Dim dir As List(Of IO.Compression.ZipStorer.ZipFileEntry) = Storer.ReadCentralDir()
+        Try
+            Dim dir As List(Of IO.Compression.ZipStorer.ZipFileEntry) = Storer.ReadCentralDir()
 
-        For x = 0 To dir.Count - 1 Step 1
-            ProvjeriPutanjuUnutar(strDirektorijOut, strDirektorijOut & "/" & dir(x).FilenameInZip)
-            Select Case dir(x).Comment
-                Case "dir"
-                    Storer.ExtractFile(dir(x), strDirektorijOut & "/" & dir(x).FilenameInZip & ".zip")
-                    RaspakirajDirektorij(strDirektorijOut & "/" & dir(x).FilenameInZip & ".zip", strDirektorijOut & "/" & dir(x).FilenameInZip)
-                    IO.File.Delete(strDirektorijOut & "/" & dir(x).FilenameInZip & ".zip")
+            For x = 0 To dir.Count - 1 Step 1
+                ProvjeriPutanjuUnutar(strDirektorijOut, strDirektorijOut & "/" & dir(x).FilenameInZip)
+                Select Case dir(x).Comment
+                    Case "dir"
+                        Storer.ExtractFile(dir(x), strDirektorijOut & "/" & dir(x).FilenameInZip & ".zip")
+                        RaspakirajDirektorij(strDirektorijOut & "/" & dir(x).FilenameInZip & ".zip", strDirektorijOut & "/" & dir(x).FilenameInZip)
+                        IO.File.Delete(strDirektorijOut & "/" & dir(x).FilenameInZip & ".zip")
 
-                Case "file"
-                    Storer.ExtractFile(dir(x), strDirektorijOut & "/" & dir(x).FilenameInZip)
-            End Select
+                    Case "file"
+                        Storer.ExtractFile(dir(x), strDirektorijOut & "/" & dir(x).FilenameInZip)
+                End Select
 
 
-        Next
+            Next
 
-        Storer.Close()
+        Finally
+            Storer.Close()
+        End Try
     End Function
 
     Private Sub ProvjeriPutanjuUnutar(ByVal strBaza As String, ByVal strPutanja As String)
