@@ -391,7 +391,7 @@ Public Class FormaBackup
         End Try
     End Sub
 
-    Private Sub BackgroundWorker3_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerBackup.RunWorkerCompleted, BackgroundWorkerSeljenjeBackup.RunWorkerCompleted
+    Private Sub BackgroundWorkerBackup_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerBackup.RunWorkerCompleted, BackgroundWorkerSeljenjeBackup.RunWorkerCompleted
         If daljeBackround = True Then
             Try
                 lbOpis.Text = "Spremanje podataka je uspješno završeno"
@@ -487,14 +487,14 @@ Public Class FormaBackup
 
         End Try
     End Sub
-    Private Function RestoreFileGreska(ByVal strFilePath As String, ByVal m_str_file_aut As String) As Boolean
-        Using m_dbConnection As New SQLite.SQLiteConnection("Data Source=" & m_str_file_aut & ";Version=3;New=False;Compress=True;")
-            Dim cnn1 As SQLite.SQLiteTransaction = Nothing
+    Private Function RestoreFileGreska(ByVal strFilePath As String, ByVal strBazaOut As String) As Boolean
+        Using dbConnection As New SQLite.SQLiteConnection("Data Source=" & strBazaOut & ";Version=3;New=False;Compress=True;")
+            Dim transakcija As SQLite.SQLiteTransaction = Nothing
 
             Try
-                m_dbConnection.Open()
+                dbConnection.Open()
 
-                Dim cmmkop As New SQLite.SQLiteCommand("ATTACH DATABASE @putanja AS BB", m_dbConnection)
+                Dim cmmkop As New SQLite.SQLiteCommand("ATTACH DATABASE @putanja AS BB", dbConnection)
                 cmmkop.Parameters.AddWithValue("@putanja", strFilePath)
                 cmmkop.ExecuteNonQuery()
                 cmmkop.Parameters.Clear()
@@ -505,14 +505,14 @@ Public Class FormaBackup
                 dt.Columns.Add("type", GetType(String))
 
                 cmmkop.CommandText = "SELECT name, sql, type FROM SQLITE_MASTER where type='view'"
-                Dim dr1 As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
-                While dr1.Read
-                    dt.Rows.Add(New Object() {dr1.Item(0), dr1.Item(1), dr1.Item(2)})
+                Dim drPogledi As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
+                While drPogledi.Read
+                    dt.Rows.Add(New Object() {drPogledi.Item(0), drPogledi.Item(1), drPogledi.Item(2)})
                 End While
-                dr1.Close()
-                dr1 = Nothing
+                drPogledi.Close()
+                drPogledi = Nothing
 
-                cnn1 = m_dbConnection.BeginTransaction()
+                transakcija = dbConnection.BeginTransaction()
 
                 For b = 0 To dt.Rows.Count - 1 Step 1
                     cmmkop.CommandText = "DROP VIEW " & dt.Rows(b).Item("naziv").ToString
@@ -522,12 +522,12 @@ Public Class FormaBackup
                 dt.Rows.Clear()
 
                 cmmkop.CommandText = "SELECT name, sql, type FROM SQLITE_MASTER where type='trigger'"
-                Dim dr51 As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
-                While dr51.Read
-                    dt.Rows.Add(New Object() {dr51.Item(0), dr51.Item(1), dr51.Item(2)})
+                Dim drOkidaci As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
+                While drOkidaci.Read
+                    dt.Rows.Add(New Object() {drOkidaci.Item(0), drOkidaci.Item(1), drOkidaci.Item(2)})
                 End While
-                dr51.Close()
-                dr51 = Nothing
+                drOkidaci.Close()
+                drOkidaci = Nothing
 
                 For b = 0 To dt.Rows.Count - 1 Step 1
                     cmmkop.CommandText = "DROP trigger " & dt.Rows(b).Item("naziv").ToString
@@ -537,12 +537,12 @@ Public Class FormaBackup
 
 
                 cmmkop.CommandText = "SELECT name, sql, type FROM SQLITE_MASTER where INSTR(name, 'sqlite') = 0 AND INSTR(name, 'XP_PROC') = 0 AND type='table' ORDER BY LENGTH(name), name"
-                Dim dr5 As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
-                While dr5.Read
-                    dt.Rows.Add(New Object() {dr5.Item(0), dr5.Item(1), dr5.Item(2)})
+                Dim drTablice As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
+                While drTablice.Read
+                    dt.Rows.Add(New Object() {drTablice.Item(0), drTablice.Item(1), drTablice.Item(2)})
                 End While
-                dr5.Close()
-                dr5 = Nothing
+                drTablice.Close()
+                drTablice = Nothing
                 For b = 0 To dt.Rows.Count - 1 Step 1
                     cmmkop.CommandText = "DROP TABLE " & dt.Rows(b).Item("naziv").ToString
                     cmmkop.ExecuteNonQuery()
@@ -551,12 +551,12 @@ Public Class FormaBackup
                 cmmkop.CommandText = "SELECT name, sql, type FROM BB.SQLITE_MASTER where INSTR(name, 'sqlite') = 0 AND INSTR(name, 'XP_PROC') = 0 AND type='table' ORDER BY LENGTH(name), name"
 
                 dt.Rows.Clear()
-                Dim dr6 As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
-                While dr6.Read
-                    dt.Rows.Add(New Object() {dr6.Item(0), dr6.Item(1), dr6.Item(2)})
+                Dim drTabliceBB As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
+                While drTabliceBB.Read
+                    dt.Rows.Add(New Object() {drTabliceBB.Item(0), drTabliceBB.Item(1), drTabliceBB.Item(2)})
                 End While
-                dr6.Close()
-                dr6 = Nothing
+                drTabliceBB.Close()
+                drTabliceBB = Nothing
 
                 For b = 0 To dt.Rows.Count - 1 Step 1
                     cmmkop.CommandText = dt.Rows(b).Item("sql").ToString
@@ -566,13 +566,13 @@ Public Class FormaBackup
                 Next
 
                 cmmkop.CommandText = "SELECT name, sql, type FROM BB.SQLITE_MASTER where type='trigger'"
-                Dim dr61 As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
+                Dim drOkidaciBB As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
                 dt.Rows.Clear()
-                While dr61.Read
-                    dt.Rows.Add(New Object() {dr61.Item(0), dr61.Item(1), dr61.Item(2)})
+                While drOkidaciBB.Read
+                    dt.Rows.Add(New Object() {drOkidaciBB.Item(0), drOkidaciBB.Item(1), drOkidaciBB.Item(2)})
                 End While
-                dr61.Close()
-                dr61 = Nothing
+                drOkidaciBB.Close()
+                drOkidaciBB = Nothing
                 For b = 0 To dt.Rows.Count - 1 Step 1
 
                     cmmkop.CommandText = dt.Rows(b).Item("sql").ToString
@@ -581,12 +581,12 @@ Public Class FormaBackup
 
                 cmmkop.CommandText = "SELECT name, sql, type FROM BB.SQLITE_MASTER where type='view'"
                 dt.Rows.Clear()
-                Dim dr311 As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
-                While dr311.Read
-                    dt.Rows.Add(New Object() {dr311.Item(0), dr311.Item(1), dr311.Item(2)})
+                Dim drPoglediBB As SQLite.SQLiteDataReader = cmmkop.ExecuteReader()
+                While drPoglediBB.Read
+                    dt.Rows.Add(New Object() {drPoglediBB.Item(0), drPoglediBB.Item(1), drPoglediBB.Item(2)})
                 End While
-                dr311.Close()
-                dr311 = Nothing
+                drPoglediBB.Close()
+                drPoglediBB = Nothing
 
                 For b = 0 To dt.Rows.Count - 1 Step 1
 
@@ -594,7 +594,7 @@ Public Class FormaBackup
                     cmmkop.ExecuteNonQuery()
                 Next
 
-                cnn1.Commit()
+                transakcija.Commit()
 
 
                 cmmkop.CommandText = "VACUUM"
@@ -603,19 +603,19 @@ Public Class FormaBackup
                 Return True
 
             Catch ex As Exception
-                If cnn1 IsNot Nothing Then
-                    cnn1.Rollback()
+                If transakcija IsNot Nothing Then
+                    transakcija.Rollback()
                 End If
                 MsgBox(ex.Message)
                 Return False
             Finally
-                m_dbConnection.Close()
+                dbConnection.Close()
             End Try
         End Using
 
     End Function
 
-    Private Sub BackgroundWorker2_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerRestore.RunWorkerCompleted, BackgroundWorkerSeljenjeRestore.RunWorkerCompleted
+    Private Sub BackgroundWorkerRestore_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerRestore.RunWorkerCompleted, BackgroundWorkerSeljenjeRestore.RunWorkerCompleted
         Try
             If daljeBackround = True Then
                 lbOpis.Text = "Uvoz podataka je uspješno završen"
@@ -830,10 +830,10 @@ Public Class FormaBackup
         Application.DoEvents()
         Try
             If Me.InvokeRequired Then
-                Dim d As New p(AddressOf MainSub)
+                Dim d As New MainSubDelegate(AddressOf MainSub)
                 Me.Invoke(d, New Object() {})
             Else
-                Dim d As New p(AddressOf MainSub)
+                Dim d As New MainSubDelegate(AddressOf MainSub)
                 Me.BeginInvoke(d, New Object() {})
             End If
         Catch ex As Exception
@@ -841,6 +841,6 @@ Public Class FormaBackup
         End Try
     End Sub
 
-    Public Delegate Sub p()
+    Public Delegate Sub MainSubDelegate()
 
 End Class
