@@ -6,20 +6,20 @@ Public Class FormaBackup
     Private strFileOUT As String
     Private UACEnabled As Boolean
     Private strUpdateBazePath As String
-    Private daljeBackround As Boolean
+    Private daljeBackground As Boolean
     Private _SeljenjeDirektorij As String
     Private _PodatciDirektorij As String
 
     Public Sub MainSub()
         Dim strArguments As String = String.Empty
-        Dim recBody As New System.Text.StringBuilder
+        Dim sbArguments As New System.Text.StringBuilder
 
         For Each argument As String In My.Application.CommandLineArgs
             If argument.Length > 0 Then
-                recBody.Append(argument.Replace("<SPACE>", " "))
+                sbArguments.Append(argument.Replace("<SPACE>", " "))
             End If
         Next
-        strArguments = recBody.ToString()
+        strArguments = sbArguments.ToString()
 
         _SeljenjeDirektorij = Environment.GetFolderPath(Environment.SpecialFolder.InternetCache) & "\DRABERAURIRANJE"
         If Not IO.Directory.Exists(_SeljenjeDirektorij) Then
@@ -123,10 +123,10 @@ Public Class FormaBackup
 
                 Dim ZIP_IN As String = strRadniDirektorij & "/" & izadir.Name & ".zip"
                 Dim ZIP_OUT As String = izadir.Name
-                Dim TarStorer As IO.Compression.ZipStorer = IO.Compression.ZipStorer.Create(ZIP_IN, "dir")
-                ZapakirajDirektorij(DirektorijiPunjenje(b), strRadniDirektorij & "/" & izadir.Name, TarStorer, JeZip, False)
+                Dim DirStorer As IO.Compression.ZipStorer = IO.Compression.ZipStorer.Create(ZIP_IN, "dir")
+                ZapakirajDirektorij(DirektorijiPunjenje(b), strRadniDirektorij & "/" & izadir.Name, DirStorer, JeZip, False)
 
-                TarStorer.Close()
+                DirStorer.Close()
                 If JeZip Then
                     Storer.AddFile(System.IO.Compression.ZipStorer.Compression.Deflate, ZIP_IN, ZIP_OUT, "dir")
                 Else
@@ -177,12 +177,12 @@ Public Class FormaBackup
                 IO.File.Delete(strBackupZip)
             End If
 
-            daljeBackround = True
+            daljeBackground = True
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Greška", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
-            daljeBackround = False
+            daljeBackground = False
         End Try
     End Sub
 
@@ -270,10 +270,10 @@ Public Class FormaBackup
                 MessageBox.Show(ex.Message, "Greška", MessageBoxButtons.OK, MessageBoxIcon.Error)
             End Try
 
-            daljeBackround = True
+            daljeBackground = True
 
         Catch ex As Exception
-            daljeBackround = False
+            daljeBackground = False
             MessageBox.Show(ex.Message, "Greška", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         End Try
@@ -382,17 +382,17 @@ Public Class FormaBackup
                 LZMA.Kompresor.CompressFileLZMA(strFileIN, strFileOUT)
             End If
 
-            daljeBackround = True
+            daljeBackground = True
 
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Greška", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
-            daljeBackround = False
+            daljeBackground = False
         End Try
     End Sub
 
     Private Sub BackgroundWorkerBackup_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerBackup.RunWorkerCompleted, BackgroundWorkerSeljenjeBackup.RunWorkerCompleted
-        If daljeBackround = True Then
+        If daljeBackground = True Then
             Try
                 lbOpis.Text = "Spremanje podataka je uspješno završeno"
                 PromijeniSliku()
@@ -456,12 +456,12 @@ Public Class FormaBackup
             lbOpis.Text = "Provjeravam strukturu baze ..."
             Application.DoEvents()
 
-            Dim StrUpdateNaziv As String = "UPDATE" & "*" & "0" & "*" & IDFirme.ToString & "*" & System.IO.Path.GetDirectoryName(strFileOUT)
+            Dim strParametri As String = "UPDATE" & "*" & "0" & "*" & IDFirme.ToString & "*" & System.IO.Path.GetDirectoryName(strFileOUT)
 
             Dim procesUpdate As New Process
             Try
                 With procesUpdate.StartInfo
-                    .Arguments = StrUpdateNaziv.Replace(" ", "<SPACE>")
+                    .Arguments = strParametri.Replace(" ", "<SPACE>")
                     .WindowStyle = ProcessWindowStyle.Hidden
                     .FileName = IIf(strUpdateBazePath.EndsWith("UpdateBaze.exe"), strUpdateBazePath, System.IO.Path.Combine(strUpdateBazePath, "UpdateBaze.exe")).ToString()
                     .UseShellExecute = True
@@ -479,10 +479,10 @@ Public Class FormaBackup
             End Try
 
 
-            daljeBackround = True
+            daljeBackground = True
 
         Catch ex As Exception
-            daljeBackround = False
+            daljeBackground = False
             MessageBox.Show(ex.Message, "Greška", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         End Try
@@ -617,7 +617,7 @@ Public Class FormaBackup
 
     Private Sub BackgroundWorkerRestore_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorkerRestore.RunWorkerCompleted, BackgroundWorkerSeljenjeRestore.RunWorkerCompleted
         Try
-            If daljeBackround = True Then
+            If daljeBackground = True Then
                 lbOpis.Text = "Uvoz podataka je uspješno završen"
 
                 PromijeniSliku()
@@ -804,18 +804,18 @@ Public Class FormaBackup
 
     Private Sub timerCekanjeFakturiranje_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles timerCekanjeFakturiranje.Tick
 
-        Dim globalno As Boolean = True
+        Dim fakturiranjeUgaseno As Boolean = True
 
         For Each pro As Process In Process.GetProcesses
             If pro.ProcessName.Contains("Fakturiranje") = True Then
                 lbOpis.Text = "Za nastavak postupka potrebno je ugasiti drabeRauriranje !!!"
                 Application.DoEvents()
-                globalno = False
+                fakturiranjeUgaseno = False
                 Exit For
             End If
         Next
 
-        If globalno = True Then
+        If fakturiranjeUgaseno = True Then
             If Radnja = 2 Then
                 BackgroundWorkerSeljenjeRestore.RunWorkerAsync()
             Else
@@ -823,7 +823,7 @@ Public Class FormaBackup
             End If
         End If
 
-        Me.timerCekanjeFakturiranje.Enabled = Not globalno
+        Me.timerCekanjeFakturiranje.Enabled = Not fakturiranjeUgaseno
     End Sub
 
     Private Sub FormaBackup_Shown(sender As Object, e As EventArgs) Handles Me.Shown
