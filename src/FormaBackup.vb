@@ -47,7 +47,7 @@ Public Class FormaBackup
             Select Case Radnja
                 Case 0
                     'seljenje sve
-                    'ozna Then = 0 * file ulaz * file Izlaz * IDFirme * updateSQL * &UpdateBazePath
+                    'argument = 0 * file ulaz * file Izlaz * IDFirme * UACEnabled * UpdateBazePath
                     strFileIN = strArguments.Split("*".ToCharArray())(1)
                     strFileOUT = strArguments.Split("*".ToCharArray())(2)
                     IDFirme = CInt(strArguments.Split("*".ToCharArray())(3))
@@ -59,13 +59,13 @@ Public Class FormaBackup
                     End If
                     strUpdateBazePath = strArguments.Split("*".ToCharArray())(5)
                 Case 1
-                    'ozna Then = 1 * file ulaz * file Izlaz * IDFirme
+                    'argument = 1 * file ulaz * file Izlaz * IDFirme
                     strFileIN = strArguments.Split("*".ToCharArray())(1)
                     strFileOUT = strArguments.Split("*".ToCharArray())(2)
                     IDFirme = CInt(strArguments.Split("*".ToCharArray())(3))
                 Case 2
                     'seljenje podataka
-                    'ozna Then = 2 * File Ulaza   *Folder Izlaza * UACEnabled*  UpdatePath
+                    'argument = 2 * File Ulaza   *Folder Izlaza * UACEnabled*  UpdatePath
                     strFileIN = strArguments.Split("*".ToCharArray())(1)
                     _PodatciDirektorij = strArguments.Split("*".ToCharArray())(2)
                     If strArguments.Split("*".ToCharArray())(3) = "0" Then
@@ -151,7 +151,6 @@ Public Class FormaBackup
 
     Private Sub BackgroundWorkerSeljenjeBackup_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorkerSeljenjeBackup.DoWork
         Try
-            Dim strKomentar As String = String.Empty
             lbOpis.Text = "Upisujem u datoteku ..."
             Application.DoEvents()
 
@@ -208,7 +207,6 @@ Public Class FormaBackup
             If IO.Path.GetExtension(strFileIN).ToUpper() <> ".ZIP" Then
                 strZipFileRestore = TempDirektorij & "\DrabeRauriranje.zip"
                 LZMA.Kompresor.DecompressFileLZMA(strFileIN, strZipFileRestore)
-            Else
             End If
 
             IO.Compression.ZipFile.ExtractToDirectory(strZipFileRestore, TempDirektorij)
@@ -255,7 +253,7 @@ Public Class FormaBackup
                 With procesUpdate.StartInfo
                     .Arguments = strParametri.Replace(" ", "<SPACE>")
                     .WindowStyle = ProcessWindowStyle.Normal
-                    .FileName = IIf(strUpdateBazePath.EndsWith("UpdateBaze.exe"), strUpdateBazePath, System.IO.Path.Combine(strUpdateBazePath, "UpdateBaze.exe")).ToString()
+                    .FileName = If(strUpdateBazePath.EndsWith("UpdateBaze.exe"), strUpdateBazePath, System.IO.Path.Combine(strUpdateBazePath, "UpdateBaze.exe"))
                     .UseShellExecute = True
                 End With
                 procesUpdate.Start()
@@ -463,7 +461,7 @@ Public Class FormaBackup
                 With procesUpdate.StartInfo
                     .Arguments = strParametri.Replace(" ", "<SPACE>")
                     .WindowStyle = ProcessWindowStyle.Hidden
-                    .FileName = IIf(strUpdateBazePath.EndsWith("UpdateBaze.exe"), strUpdateBazePath, System.IO.Path.Combine(strUpdateBazePath, "UpdateBaze.exe")).ToString()
+                    .FileName = If(strUpdateBazePath.EndsWith("UpdateBaze.exe"), strUpdateBazePath, System.IO.Path.Combine(strUpdateBazePath, "UpdateBaze.exe"))
                     .UseShellExecute = True
                 End With
                 procesUpdate.Start()
